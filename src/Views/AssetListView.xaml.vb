@@ -1,0 +1,10 @@
+Namespace Views
+
+    ''' <summary>
+    ''' Holds no logic; the XAML is an empty grid.
+    ''' </summary>
+    Public Class AssetListView
+
+    End Class
+
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Views
+
+    Public Class DashboardView
+
+    End Class
+
+End Namespace

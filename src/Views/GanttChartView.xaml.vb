@@ -1,0 +1,139 @@
+Imports System.ComponentModel
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Controls.Primitives
+Imports System.Windows.Media
+Imports System.Windows.Media.Imaging
+Imports Phantom_Planner.ViewModels
+
+Namespace Views
+    ''' <summary>
+    ''' Code-behind for GanttChartView. Handles scroll synchronization between frozen header/labels
+    ''' and the main timeline, PNG export via RenderTargetBitmap,
+    ''' and initial zoom-to-fit on first load.
+    ''' </summary>
+    Partial Public Class GanttChartView
+        Inherits UserControl
+
+        ''' <summary>Prevents re-running zoom-to-fit on subsequent reloads (e.g. layout changes).</summary>
+        Private _hasZoomedToFit As Boolean = False
+
+        Public Sub New()
+            InitializeComponent()
+
+            ' Sync scrolling: when the timeline scrolls, update the frozen header and labels
+            AddHandler TimelineScroller.ScrollChanged, AddressOf OnTimelineScrollChanged
+
+            ' Listen for DataContext changes to wire up the ExportPngRequested handler
+            AddHandler Me.DataContextChanged, AddressOf OnDataContextChanged
+
+            ' Zoom to fit on first load so the entire date range is visible
+            AddHandler Me.Loaded, AddressOf OnLoaded
+        End Sub
+
+        ''' <summary>
+        ''' On first load, zooms the Gantt chart to fit the full date range
+        ''' within the viewport width.
+        ''' </summary>
+        Private Sub OnLoaded(sender As Object, e As RoutedEventArgs)
+            ' The flag is set before the width check. If the first load sees a width of 0,
+            ' zoom-to-fit is never tried again.
+            If Not _hasZoomedToFit Then
+                _hasZoomedToFit = True
+                Dim vm = TryCast(DataContext, GanttChartViewModel)
+                If vm IsNot Nothing AndAlso TimelineScroller.ActualWidth > 0 Then
+                    ' Gets the viewport width in device-independent units, not the full scrollable
+                    ' width.
+                    vm.ZoomToFit(TimelineScroller.ActualWidth)
+                End If
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Synchronizes horizontal/vertical scroll offsets from the timeline to the header and label scrollers.
+        ''' </summary>
+        Private Sub OnTimelineScrollChanged(sender As Object, e As ScrollChangedEventArgs)
+            ' The header follows only horizontal scrolling and the labels only vertical, to match
+            ' the scroll bars disabled on each in the XAML.
+            HeaderScroller.ScrollToHorizontalOffset(TimelineScroller.HorizontalOffset)
+            LabelScroller.ScrollToVerticalOffset(TimelineScroller.VerticalOffset)
+        End Sub
+
+        ''' <summary>
+        ''' Detects when the view model is attached or replaced and subscribes to PropertyChanged
+        ''' for export requests.
+        ''' </summary>
+        Private Sub OnDataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
+            Dim vm = TryCast(e.NewValue, GanttChartViewModel)
+            If vm IsNot Nothing Then
+                AddHandler vm.PropertyChanged, AddressOf OnVmPropertyChanged
+            End If
+
+            Dim oldVm = TryCast(e.OldValue, GanttChartViewModel)
+            If oldVm IsNot Nothing Then
+                ' Unhooking the old view model stops a replaced one from still starting exports.
+                RemoveHandler oldVm.PropertyChanged, AddressOf OnVmPropertyChanged
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Handles ViewModel signals: PNG export requests.
+        ''' </summary>
+        Private Sub OnVmPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+            If e.PropertyName = NameOf(GanttChartViewModel.ExportPngRequested) Then
+                Dim vm = TryCast(sender, GanttChartViewModel)
+                ' Acts only when the flag is True. Setting it back to False raises the event but
+                ' starts no export.
+                If vm IsNot Nothing AndAlso vm.ExportPngRequested Then
+                    ExportAsPng()
+                End If
+            End If
+        End Sub
+
+
+        ''' <summary>
+        ''' Saves the Gantt chart to PNG by rendering the Timeline ScrollViewer.
+        ''' Forces a Layout measure+arrange using ExtentWidth/ExtentHeight so the entire scrollable
+        ''' content is captured regardless of viewport size.
+        ''' </summary>
+        Private Sub ExportAsPng()
+            Dim dialog As New Microsoft.Win32.SaveFileDialog()
+            dialog.Filter = "PNG Image (*.png)|*.png"
+            dialog.FileName = "gantt-chart.png"
+
+            ' ShowDialog returns a nullable Boolean, so a cancel or Nothing both skip the export.
+            If dialog.ShowDialog() = True Then
+                Dim timelineSv = TimelineScroller
+
+                ' Force a full layout pass so the content fills the entire scroll extent
+                Dim contentSize = New Size(timelineSv.ExtentWidth, timelineSv.ExtentHeight)
+                ' Measuring and arranging at the extent size makes the viewer lay out the whole
+                ' content. Without it only the visible viewport would render.
+                timelineSv.Measure(contentSize)
+                timelineSv.Arrange(New Rect(contentSize))
+
+                ' Render the full extent to a bitmap
+                Dim dpi As Double = 96.0
+                Dim dpiX As Double = dpi
+                Dim dpiY As Double = dpi
+                ' At 96 DPI one unit is one pixel, and CInt rounds. For example, an extent of
+                ' 2400.4 × 610.6 gives a 2400 × 611 bitmap.
+                Dim renderBitmap As New RenderTargetBitmap(CInt(contentSize.Width), CInt(contentSize.Height),
+                                                           dpiX, dpiY, PixelFormats.Pbgra32)
+                renderBitmap.Render(timelineSv)
+
+                ' Save to PNG
+                Dim encoder As New PngBitmapEncoder()
+                encoder.Frames.Add(BitmapFrame.Create(renderBitmap))
+                ' File.Create replaces any existing file at that path.
+                Using fs As IO.FileStream = IO.File.Create(dialog.FileName)
+                    encoder.Save(fs)
+                End Using
+
+                ' Restore the original measure to avoid layout corruption
+                timelineSv.InvalidateMeasure()
+            End If
+        End Sub
+
+    End Class
+End Namespace
