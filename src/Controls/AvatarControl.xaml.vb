@@ -100,11 +100,11 @@ Public Class AvatarControl
         Dim initialsBox As Border = CType(FindName("InitialsBorder"), Border)
         If imgBorder IsNot Nothing AndAlso initialsBox IsNot Nothing Then
             If ImageSource IsNot Nothing Then
-                imgBorder.Visibility = Windows.Visibility.Visible
-                initialsBox.Visibility = Windows.Visibility.Collapsed
+                imgBorder.Visibility = Visibility.Visible
+                initialsBox.Visibility = Visibility.Collapsed
             Else
-                imgBorder.Visibility = Windows.Visibility.Collapsed
-                initialsBox.Visibility = Windows.Visibility.Visible
+                imgBorder.Visibility = Visibility.Collapsed
+                initialsBox.Visibility = Visibility.Visible
             End If
         End If
     End Sub

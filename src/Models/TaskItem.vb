@@ -185,7 +185,7 @@ Namespace Models
 
             _observedSubTasks.Clear()
             If (_subTasks IsNot Nothing) Then
-                For Each item In _subTasks
+                For Each item As SubTask In _subTasks
                     ' HashSet.Add returns False for an item already present. A subtask listed
                     ' twice therefore gets one handler, and a toggle still notifies only once.
                     If _observedSubTasks.Add(item) Then
@@ -302,7 +302,7 @@ Namespace Models
                 End If
 
                 Dim completed = 0
-                For Each item In _subTasks
+                For Each item As SubTask In _subTasks
                     If item.IsCompleted Then completed += 1
                 Next
 

@@ -73,6 +73,7 @@ Namespace ViewModels
         End Property
 
         ' Category commands
+        Private _addCategoryCommand As RelayCommand
         Public ReadOnly Property AddCategoryCommand As RelayCommand
             Get
                 ' The command is built once on first read, and later reads return the same
@@ -82,6 +83,7 @@ Namespace ViewModels
             End Get
         End Property
 
+        Private _deleteCategoryCommand As RelayCommand
         Public ReadOnly Property DeleteCategoryCommand As RelayCommand
             Get
                 If _deleteCategoryCommand Is Nothing Then
@@ -98,6 +100,7 @@ Namespace ViewModels
             End Get
         End Property
 
+        Private _editCategoryCommand As RelayCommand
         Public ReadOnly Property EditCategoryCommand As RelayCommand
             Get
                 If _editCategoryCommand Is Nothing Then
@@ -113,6 +116,7 @@ Namespace ViewModels
         End Property
 
         ' Expense commands
+        Private _addExpenseCommand As RelayCommand
         Public ReadOnly Property AddExpenseCommand As RelayCommand
             Get
                 If _addExpenseCommand Is Nothing Then
@@ -127,6 +131,7 @@ Namespace ViewModels
             End Get
         End Property
 
+        Private _editExpenseCommand As RelayCommand
         Public ReadOnly Property EditExpenseCommand As RelayCommand
             Get
                 If _editExpenseCommand Is Nothing Then
@@ -143,6 +148,7 @@ Namespace ViewModels
             End Get
         End Property
 
+        Private _deleteExpenseCommand As RelayCommand
         Public ReadOnly Property DeleteExpenseCommand As RelayCommand
             Get
                 If _deleteExpenseCommand Is Nothing Then
@@ -158,6 +164,7 @@ Namespace ViewModels
         End Property
 
         ' Export command
+        Private _exportBudgetCsvCommand As RelayCommand
         Public ReadOnly Property ExportBudgetCsvCommand As RelayCommand
             Get
                 If _exportBudgetCsvCommand Is Nothing Then _exportBudgetCsvCommand = New RelayCommand(Sub(param) OnExportBudgetCsv(), Nothing)

@@ -419,7 +419,7 @@ Public Class DashboardViewModel
 
         ' Normalize to percentage of max workload
         Dim maxHours = items.Select(Function(w) w.PendingHours).DefaultIfEmpty(0).Max()
-        For Each item In items
+        For Each item As WorkloadItem In items
             item.Percent = If(maxHours > 0, item.PendingHours / maxHours * 100, 0)
         Next
 

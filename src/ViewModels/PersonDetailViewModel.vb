@@ -207,6 +207,7 @@ Partial Public Class PersonDetailViewModel
     End Property
 
     ' === Commands ===
+    Private _saveCommand As RelayCommand
     Public ReadOnly Property SaveCommand As RelayCommand
         Get
             ' The command is created on first access and then reused. Saving is allowed only when
@@ -221,6 +222,7 @@ Partial Public Class PersonDetailViewModel
         End Get
     End Property
 
+    Private _cancelCommand As RelayCommand
     Public ReadOnly Property CancelCommand As RelayCommand
         Get
             If _cancelCommand Is Nothing Then
@@ -230,6 +232,7 @@ Partial Public Class PersonDetailViewModel
         End Get
     End Property
 
+    Private _browseAvatarCommand As RelayCommand
     Public ReadOnly Property BrowseAvatarCommand As RelayCommand
         Get
             If _browseAvatarCommand Is Nothing Then

@@ -386,7 +386,7 @@ Namespace ViewModels
                 If phaseItem.EndDate.HasValue AndAlso phaseItem.EndDate.Value > maxDate Then maxDate = phaseItem.EndDate.Value
             Next
 
-            For Each ms In currentProject.Milestones
+            For Each ms As Milestone In currentProject.Milestones
                 If ms.TargetDate < minDate Then minDate = ms.TargetDate
                 If ms.TargetDate > maxDate Then maxDate = ms.TargetDate
             Next
@@ -440,7 +440,7 @@ Namespace ViewModels
 
             ' Build milestone markers (from Milestones list + task-linked milestones)
             Dim markersList As New ObservableCollection(Of MilestoneMarkerItem)()
-            For Each ms In currentProject.Milestones
+            For Each ms As Milestone In currentProject.Milestones
                 ' This must run before the marker reads IsCompleted, so the marker shows the state
                 ' derived from the tasks. It can call MarkDirty, so merely refreshing the view may
                 ' flag the project as changed.
@@ -510,7 +510,7 @@ Namespace ViewModels
 
             ' Milestone list
             Dim milestonesList As New ObservableCollection(Of MilestoneDisplayItem)()
-            For Each ms In currentProject.Milestones.OrderBy(Function(m) m.TargetDate)
+            For Each ms As Milestone In currentProject.Milestones.OrderBy(Function(m) m.TargetDate)
                 Dim completed = GetCompletedLinkedCount(ms, currentProject)
                 milestonesList.Add(New MilestoneDisplayItem With {
                     .Milestone = ms,
