@@ -630,13 +630,22 @@ Public Class GanttChartViewModel
         ' Find the maximum path length
         Dim maxLength = If(longestPath.Count > 0, longestPath.Values.Max(), 0.0)
 
-        ' Find all tasks with the globally maximum longest path (these are the critical path chains)
+        ' Find all tasks with the globally maximum longest path: these end the critical path
+        ' chains. Each chain is marked by walking back from its last task through the predecessor
+        ' whose chain gives that task its length.
         Dim criticalTasks As New HashSet(Of Guid)
         If maxLength > 0 Then
             For Each pair In longestPath
                 ' This is exact Double equality, so every task tied at the maximum is marked.
                 If pair.Value = maxLength Then
-                    criticalTasks.Add(pair.Key)
+                    Dim current = pair.Key
+                    ' Add returns False for a task already marked, which also ends a walk at a cycle.
+                    While criticalTasks.Add(current)
+                        Dim predecessors = If(taskMap(current).DependencyIds, New List(Of Guid)()).
+                            Where(Function(id) longestPath.ContainsKey(id) AndAlso longestPath(id) > 0).ToList()
+                        If predecessors.Count = 0 Then Exit While
+                        current = predecessors.OrderByDescending(Function(id) longestPath(id)).First()
+                    End While
                 End If
             Next
         End If

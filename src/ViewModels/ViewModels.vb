@@ -1,7 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports System.ComponentModel
 Imports System.Windows
-Imports Prilerio.Licensing
+Imports Pixonix.Licensing
 Imports Phantom_Planner.Helpers
 Imports Phantom_Planner.Models
 Imports Phantom_Planner.Models.Enums

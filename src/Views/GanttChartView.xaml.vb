@@ -77,7 +77,7 @@ Namespace Views
         End Sub
 
         ''' <summary>
-        ''' Handles ViewModel signals: PNG export requests.
+        ''' Handles ViewModel signals: PNG export and scroll-to-today requests.
         ''' </summary>
         Private Sub OnVmPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
             If e.PropertyName = NameOf(GanttChartViewModel.ExportPngRequested) Then
@@ -86,6 +86,13 @@ Namespace Views
                 ' starts no export.
                 If vm IsNot Nothing AndAlso vm.ExportPngRequested Then
                     ExportAsPng()
+                End If
+            ElseIf e.PropertyName = NameOf(GanttChartViewModel.ScrollToTodayRequested) Then
+                Dim vm = TryCast(sender, GanttChartViewModel)
+                ' Today's line is brought to the middle of the viewport; the viewer clamps an
+                ' offset past the end of the timeline.
+                If vm IsNot Nothing AndAlso vm.ScrollToTodayRequested Then
+                    TimelineScroller.ScrollToHorizontalOffset(Math.Max(0, vm.TodayX - TimelineScroller.ViewportWidth / 2))
                 End If
             End If
         End Sub
