@@ -337,18 +337,18 @@ Namespace Global.QuestPDF.Infrastructure
 
     ''' <summary>The typefaces of the system's default family, by weight and slant.</summary>
     Friend NotInheritable Class Fonts
-        Private Shared ReadOnly Cache As New Dictionary(Of SKFontStyle, SKTypeface)()
+        Private Shared ReadOnly Cache As New Dictionary(Of (Boolean, Boolean), SKTypeface)()
 
         Private Sub New()
         End Sub
 
         Public Shared Function Typeface(bold As Boolean, italic As Boolean) As SKTypeface
-            Dim style = If(bold, If(italic, SKFontStyle.BoldItalic, SKFontStyle.Bold), If(italic, SKFontStyle.Italic, SKFontStyle.Normal))
             SyncLock Cache
                 Dim found As SKTypeface = Nothing
-                If Not Cache.TryGetValue(style, found) Then
+                If Not Cache.TryGetValue((bold, italic), found) Then
+                    Dim style = If(bold, If(italic, SKFontStyle.BoldItalic, SKFontStyle.Bold), If(italic, SKFontStyle.Italic, SKFontStyle.Normal))
                     found = If(SKTypeface.FromFamilyName(Nothing, style), SKTypeface.Default)
-                    Cache(style) = found
+                    Cache((bold, italic)) = found
                 End If
                 Return found
             End SyncLock

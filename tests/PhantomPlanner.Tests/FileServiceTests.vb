@@ -70,4 +70,18 @@ Public Class FileServiceTests
             Assert.False(service.CheckForAutoSaveRecovery(path))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub LoadingFillsMissingListsAndRefusesUnknownValues()
+        Using folder As New TestFolder()
+            Dim service As New FileService()
+            Dim path = folder.PathOf("night.phantom")
+            Dim json = service.SerializeProject(SampleProject())
+            File.WriteAllText(path, json.Replace("""people"": [", """people"": null, ""unused"": ["))
+            Assert.Empty(service.LoadFromFile(path).People)
+
+            File.WriteAllText(path, json.Replace("""status"": ""backlog""", """status"": 42"))
+            Assert.Throws(Of InvalidDataException)(Function() service.LoadFromFile(path))
+        End Using
+    End Sub
 End Class

@@ -39,6 +39,10 @@ Public Class ProjectServiceDouble
     Public Event ProjectModified As EventHandler Implements IProjectService.ProjectModified
     Public Event AutoSaved As EventHandler Implements IProjectService.AutoSaved
 
+    Public Sub RaiseProjectModified()
+        RaiseEvent ProjectModified(Me, EventArgs.Empty)
+    End Sub
+
     Public Sub MarkDirty() Implements IProjectService.MarkDirty
         DirtyCount += 1
     End Sub
