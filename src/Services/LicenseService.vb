@@ -57,7 +57,7 @@ Namespace Services
         Private Async Function RunAsync(pending As Task(Of LicenseResult)) As Task(Of LicenseResult)
             Dim result = Await pending
             Dim previous = _status
-            _status = If(result.Status, _client.Status)
+            _status = result.Status
             If previous.IsLicensed <> _status.IsLicensed OrElse previous.State <> _status.State Then
                 RaiseEvent StatusChanged(Me, EventArgs.Empty)
             End If

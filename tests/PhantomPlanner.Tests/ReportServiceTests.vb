@@ -36,10 +36,6 @@ Public Class ReportServiceTests
         End Using
     End Function
 
-    Private Shared Function Lines(path As String) As String()
-        Return File.ReadAllLines(path)
-    End Function
-
     <Fact>
     Public Sub SummaryPdfHoldsNameTaskCountOverdueAndMilestones()
         Using folder As New TestFolder()
@@ -106,21 +102,25 @@ Public Class ReportServiceTests
             reports.ExportPeopleReportCsv(project, people)
             reports.ExportAssetManifestCsv(project, assets)
             reports.ExportAssetManifestJson(project, manifest)
+            Dim taskLines = File.ReadAllLines(tasks)
+            Dim budgetLines = File.ReadAllLines(budget)
+            Dim peopleLines = File.ReadAllLines(people)
+            Dim assetLines = File.ReadAllLines(assets)
 
-            Assert.Equal(4, Lines(tasks).Length)
-            Assert.StartsWith("Title,Status,", Lines(tasks)(0))
-            Assert.StartsWith("""Shoot """"night"""" scene"",""Done"",""None"",""Production"",", Lines(tasks)(1))
-            Assert.Contains("""Ann Lee; Bo Kim""", Lines(tasks)(1))
+            Assert.Equal(4, taskLines.Length)
+            Assert.StartsWith("Title,Status,", taskLines(0))
+            Assert.StartsWith("""Shoot """"night"""" scene"",""Done"",""None"",""Production"",", taskLines(1))
+            Assert.Contains("""Ann Lee; Bo Kim""", taskLines(1))
 
             Assert.Equal({"Category", "Crew", "Catering"},
-                         Lines(budget).Select(Function(l) l.Split(","c)(0).Trim(""""c)))
-            Assert.EndsWith("""Lights """"R"""" Us""", Lines(budget)(1))
+                         budgetLines.Select(Function(l) l.Split(","c)(0).Trim(""""c)))
+            Assert.EndsWith("""Lights """"R"""" Us""", budgetLines(1))
 
-            Assert.Equal(3, Lines(people).Length)
-            Assert.StartsWith("""Ann"",""Lee"",""Director """"AL"""""",", Lines(people)(1))
+            Assert.Equal(3, peopleLines.Length)
+            Assert.StartsWith("""Ann"",""Lee"",""Director """"AL"""""",", peopleLines(1))
 
-            Assert.Equal(2, Lines(assets).Length)
-            Assert.StartsWith("""Poster """"v2"""""",""ConceptArt"",", Lines(assets)(1))
+            Assert.Equal(2, assetLines.Length)
+            Assert.StartsWith("""Poster """"v2"""""",""ConceptArt"",", assetLines(1))
 
             Using json = Text.Json.JsonDocument.Parse(File.ReadAllText(manifest))
                 Dim asset = Assert.Single(json.RootElement.EnumerateArray())
