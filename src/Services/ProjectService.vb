@@ -100,9 +100,13 @@ Namespace Services
             RaiseEvent ProjectLoaded(Me, EventArgs.Empty)
         End Sub
 
-        ''' <summary>A project with no file yet: no path, so no autosave until it is saved.</summary>
+        ''' <summary>
+        ''' A project with no file yet: no path, so no autosave until it is saved, and unsaved until
+        ''' then.
+        ''' </summary>
         Public Sub LoadNewProject(project As Project) Implements IProjectService.LoadNewProject
             Open(project, String.Empty)
+            _hasUnsavedChanges = True
             RaiseEvent ProjectLoaded(Me, EventArgs.Empty)
         End Sub
 
@@ -161,7 +165,12 @@ Namespace Services
             _isPending = False
 
             Dim json = _fileService.SerializeProject(_project)
-            If json = _committedJson Then Return
+            ' An edit that was undone by hand adds no step, but the status still follows
+            ' HasUnsavedChanges.
+            If json = _committedJson Then
+                RaiseEvent ProjectModified(Me, EventArgs.Empty)
+                Return
+            End If
             Dim before = _committedJson
             _committedJson = json
             History.RecordExecutedCommand(New ProjectSnapshotCommand(before, json, AddressOf Restore))

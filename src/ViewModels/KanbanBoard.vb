@@ -17,7 +17,7 @@ Namespace ViewModels
         Private ReadOnly _projectService As IProjectService
         Private ReadOnly _dialogService As IDialogService
 
-        ''' <summary>Order of the columns on the board.</summary>
+        ''' <summary>Order of the columns on the board where the project's settings give none.</summary>
         Private ReadOnly _columnOrder As TaskStatus() = {
             TaskStatus.Backlog, TaskStatus.ToDo, TaskStatus.InProgress,
             TaskStatus.Review, TaskStatus.Done, TaskStatus.Blocked
@@ -194,7 +194,18 @@ Namespace ViewModels
             ' keeps these limits. With no project loaded, every column keeps WipLimit 0.
             If _projectService.IsProjectLoaded Then wipLimits = _projectService.CurrentProject.Settings.KanbanWipLimits
 
-            For Each status In _columnOrder
+            ' The order saved in Project Settings comes first; statuses it lacks follow in the fixed
+            ' order, so no task loses its column.
+            Dim order As New List(Of TaskStatus)()
+            If _projectService.IsProjectLoaded AndAlso _projectService.CurrentProject.Settings.KanbanColumnOrder IsNot Nothing Then
+                For Each statusName In _projectService.CurrentProject.Settings.KanbanColumnOrder
+                    Dim parsed As TaskStatus
+                    If [Enum].TryParse(statusName, parsed) AndAlso Not order.Contains(parsed) Then order.Add(parsed)
+                Next
+            End If
+            order.AddRange(_columnOrder.Except(order))
+
+            For Each status In order
                 Dim col As New KanbanColumnViewModel(status, status.ToString())
                 ' Apply WIP limit from settings
                 If wipLimits IsNot Nothing Then

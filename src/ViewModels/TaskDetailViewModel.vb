@@ -149,6 +149,17 @@ Namespace ViewModels
             End Set
         End Property
 
+        ''' <summary>Tags entered as comma-separated text.</summary>
+        Private _tagsText As String
+        Public Property TagsText As String
+            Get
+                Return _tagsText
+            End Get
+            Set(value As String)
+                SetProperty(_tagsText, value, "TagsText")
+            End Set
+        End Property
+
         ''' <summary>Editable sub-tasks collection.</summary>
         Private _subTasks As ObservableCollection(Of SubTask)
         Public Property SubTasks As ObservableCollection(Of SubTask)
@@ -503,6 +514,7 @@ Namespace ViewModels
             _estimatedHours = task.EstimatedHours
             _actualHours = task.ActualHours
             _isMilestone = task.IsMilestone
+            _tagsText = If(task.Tags IsNot Nothing, String.Join(", ", task.Tags), String.Empty)
 
             ' Copy sub-tasks
             _subTasks = New ObservableCollection(Of SubTask)(
@@ -572,6 +584,9 @@ Namespace ViewModels
                 _task.EstimatedHours = EstimatedHours
                 _task.ActualHours = ActualHours
                 _task.IsMilestone = IsMilestone
+                ' Split on commas and trimmed, with empty entries dropped; blank text saves an
+                ' empty list.
+                _task.Tags = If(TagsText, String.Empty).Split(","c).Select(Function(t) t.Trim()).Where(Function(t) t.Length > 0).ToList()
 
                 ' Apply status transition
                 TaskStatusTransition.Apply(_task, Status)
