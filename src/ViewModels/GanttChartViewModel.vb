@@ -595,7 +595,8 @@ Public Class GanttChartViewModel
 
                 ' Polyline path: right -> down/up -> across
                 Dim rv As Double = sx + 10 ' Right vertical offset
-                Dim pd = $"M {sx},{sy} L {rv},{sy} L {rv},{dy} L {dxX},{dy}"
+                ' Path data needs a decimal point whatever the user's number format.
+                Dim pd = FormattableString.Invariant($"M {sx},{sy} L {rv},{sy} L {rv},{dy} L {dxX},{dy}")
 
                 arrows.Add(New GanttDependencyArrow With {
                     .Data = pd
@@ -716,9 +717,15 @@ Public Class GanttChartViewModel
         ' Mark project modified
         _projectService.MarkDirty()
 
-        ' Rebuild layout so the bars reflect the new dates
-        RebuildLayout()
+        ' The date range is recomputed too, so a bar moved past the old range is drawn at its
+        ' new dates rather than pinned at the edge.
+        RefreshGantt()
     End Sub
+
+    ''' <summary>Converts an X offset in the chart to its date, for a bar dragged in the view.</summary>
+    Public Function XToDate(x As Double) As Date
+        Return _scaleHelper.XToDate(x)
+    End Function
 
     ' ---------- Export PNG ----------
 

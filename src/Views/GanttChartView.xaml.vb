@@ -2,6 +2,7 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
+Imports System.Windows.Input
 Imports System.Windows.Media
 Imports System.Windows.Media.Imaging
 Imports Phantom_Planner.ViewModels
@@ -97,6 +98,45 @@ Namespace Views
             End If
         End Sub
 
+
+        ''' <summary>The left edge of the bar being dragged, and the mouse X where the drag began.</summary>
+        Private _dragStartLeft As Double
+        Private _dragStartX As Double
+
+        ''' <summary>Starts dragging a task bar sideways; phase bars don't move.</summary>
+        Private Sub Bar_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
+            Dim bar = DirectCast(sender, FrameworkElement)
+            Dim row = TryCast(bar.DataContext, GanttRowItem)
+            If row Is Nothing OrElse row.IsPhaseRow Then Return
+            _dragStartLeft = Canvas.GetLeft(bar)
+            _dragStartX = e.GetPosition(TimelineScroller).X
+            bar.CaptureMouse()
+            e.Handled = True
+        End Sub
+
+        Private Sub Bar_MouseMove(sender As Object, e As MouseEventArgs)
+            Dim bar = DirectCast(sender, FrameworkElement)
+            If Not bar.IsMouseCaptured Then Return
+            bar.SetCurrentValue(Canvas.LeftProperty, _dragStartLeft + e.GetPosition(TimelineScroller).X - _dragStartX)
+        End Sub
+
+        ''' <summary>
+        ''' On release, the task takes the dates under the bar's new left and right edges.
+        ''' </summary>
+        Private Sub Bar_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
+            Dim bar = DirectCast(sender, FrameworkElement)
+            If Not bar.IsMouseCaptured Then Return
+            bar.ReleaseMouseCapture()
+            Dim row = TryCast(bar.DataContext, GanttRowItem)
+            Dim vm = TryCast(DataContext, GanttChartViewModel)
+            Dim newLeft = Canvas.GetLeft(bar)
+            If row Is Nothing OrElse vm Is Nothing OrElse newLeft = _dragStartLeft Then Return
+            vm.RescheduleTaskCommand.Execute(New RescheduleArgs With {
+                .TaskId = row.TaskId,
+                .NewStartDate = vm.XToDate(newLeft).Date,
+                .NewEndDate = vm.XToDate(newLeft + row.BarWidth).Date
+            })
+        End Sub
 
         ''' <summary>
         ''' Saves the Gantt chart to PNG by rendering the Timeline ScrollViewer.

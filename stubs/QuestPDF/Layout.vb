@@ -194,11 +194,15 @@ Namespace Global.QuestPDF.Infrastructure
 
             Dim slices As New List(Of Slice)()
             For Each line In Wrap(_text, font, width)
-                Dim lineWidth = font.MeasureText(line)
+                Dim lineWidth = Fonts.Measure(line, font)
                 Dim offset = If(centered, Math.Max(0, (width - lineWidth) / 2), 0)
                 slices.Add(New Slice(lineHeight, Sub(canvas, x, y)
                                                      Using paint As New SKPaint With {.Color = SKColors.Black, .IsAntialias = True}
-                                                         canvas.DrawText(line, x + offset, y + ascent, font, paint)
+                                                         Dim left = x + offset
+                                                         For Each run In Fonts.Runs(line, font)
+                                                             canvas.DrawText(run.Text, left, y + ascent, run.Font, paint)
+                                                             left += run.Font.MeasureText(run.Text)
+                                                         Next
                                                      End Using
                                                  End Sub))
             Next
@@ -214,15 +218,15 @@ Namespace Global.QuestPDF.Infrastructure
                 Dim line = String.Empty
                 For Each word In paragraph.Split(" "c)
                     Dim candidate = If(line.Length = 0, word, line & " " & word)
-                    If font.MeasureText(candidate) <= width Then
+                    If Fonts.Measure(candidate, font) <= width Then
                         line = candidate
                         Continue For
                     End If
                     If line.Length > 0 Then Yield line
                     line = word
-                    While line.Length > 1 AndAlso font.MeasureText(line) > width
+                    While line.Length > 1 AndAlso Fonts.Measure(line, font) > width
                         Dim fit = line.Length - 1
-                        While fit > 1 AndAlso font.MeasureText(line.Substring(0, fit)) > width
+                        While fit > 1 AndAlso Fonts.Measure(line.Substring(0, fit), font) > width
                             fit -= 1
                         End While
                         Yield line.Substring(0, fit)
@@ -335,9 +339,13 @@ Namespace Global.QuestPDF.Infrastructure
         End Function
     End Class
 
-    ''' <summary>The typefaces of the system's default family, by weight and slant.</summary>
+    ''' <summary>
+    ''' The typefaces of the system's default family, by weight and slant; a character that the
+    ''' family lacks is drawn with a typeface that has it.
+    ''' </summary>
     Friend NotInheritable Class Fonts
         Private Shared ReadOnly Cache As New Dictionary(Of (Boolean, Boolean), SKTypeface)()
+        Private Shared ReadOnly Fallbacks As New Dictionary(Of (SKTypeface, Integer), SKTypeface)()
 
         Private Sub New()
         End Sub
@@ -349,6 +357,51 @@ Namespace Global.QuestPDF.Infrastructure
                     Dim style = If(bold, If(italic, SKFontStyle.BoldItalic, SKFontStyle.Bold), If(italic, SKFontStyle.Italic, SKFontStyle.Normal))
                     found = If(SKTypeface.FromFamilyName(Nothing, style), SKTypeface.Default)
                     Cache((bold, italic)) = found
+                End If
+                Return found
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Splits text into runs that each keep one typeface: the font's own, or for characters
+        ''' it lacks, the one the system's font manager matches to them.
+        ''' </summary>
+        Public Shared Function Runs(text As String, font As SKFont) As List(Of (Text As String, Font As SKFont))
+            Dim result As New List(Of (Text As String, Font As SKFont))()
+            Dim i = 0
+            While i < text.Length
+                Dim length = If(Char.IsSurrogatePair(text, i), 2, 1)
+                Dim typeface = TypefaceFor(If(length = 2, Char.ConvertToUtf32(text, i), AscW(text(i))), font.Typeface)
+                If result.Count > 0 AndAlso result(result.Count - 1).Font.Typeface Is typeface Then
+                    result(result.Count - 1) = (result(result.Count - 1).Text & text.Substring(i, length), result(result.Count - 1).Font)
+                Else
+                    result.Add((text.Substring(i, length), If(typeface Is font.Typeface, font, New SKFont(typeface, font.Size))))
+                End If
+                i += length
+            End While
+            Return result
+        End Function
+
+        Public Shared Function Measure(text As String, font As SKFont) As Single
+            Return Runs(text, font).Sum(Function(run) run.Font.MeasureText(run.Text))
+        End Function
+
+        Private Shared Function TypefaceFor(codepoint As Integer, primary As SKTypeface) As SKTypeface
+            If primary.ContainsGlyph(codepoint) Then Return primary
+            SyncLock Fallbacks
+                Dim found As SKTypeface = Nothing
+                If Not Fallbacks.TryGetValue((primary, codepoint), found) Then
+                    Dim manager = SKFontManager.Default
+                    found = manager.MatchCharacter(primary.FamilyName, primary.FontStyle, Nothing, codepoint)
+                    ' A font manager without character matching (SkiaSharp's Linux build without
+                    ' fontconfig) answers Nothing, so its families are searched instead.
+                    If found Is Nothing Then
+                        found = manager.FontFamilies.
+                            Select(Function(family) manager.MatchFamily(family, primary.FontStyle)).
+                            FirstOrDefault(Function(candidate) candidate IsNot Nothing AndAlso candidate.ContainsGlyph(codepoint))
+                    End If
+                    found = If(found, primary)
+                    Fallbacks((primary, codepoint)) = found
                 End If
                 Return found
             End SyncLock

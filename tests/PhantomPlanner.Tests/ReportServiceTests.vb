@@ -51,6 +51,20 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub SummaryPdfMarksACompletedMilestoneWithACheck()
+        Using folder As New TestFolder()
+            Dim project = SampleProject()
+            project.Milestones.Add(New Milestone With {.Name = "Script locked", .TargetDate = #2027-02-01#, .IsCompleted = True})
+            Dim path = folder.PathOf("summary.pdf")
+            Call New ReportService().ExportProjectSummaryPdf(project, path)
+
+            Dim text = String.Join(" ", PdfPages(path))
+            Assert.Contains("✓", text)
+            Assert.Contains("Script locked", text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TaskReportPdfListsEveryTaskAcrossPages()
         Using folder As New TestFolder()
             Dim project = SampleProject()
