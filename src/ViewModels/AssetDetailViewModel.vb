@@ -55,7 +55,8 @@ Public Class AssetDetailViewModel
             Return _filePath
         End Get
         Set(value As String)
-            SetProperty(_filePath, value)
+            ' The preview follows the path, whether browsed or typed.
+            If SetProperty(_filePath, value) Then LoadPreview()
         End Set
     End Property
 
