@@ -10,8 +10,8 @@ Imports Phantom_Planner.ViewModels
 Namespace Views
     ''' <summary>
     ''' Code-behind for GanttChartView. Handles scroll synchronization between frozen header/labels
-    ''' and the main timeline, PNG export via RenderTargetBitmap,
-    ''' and initial zoom-to-fit on first load.
+    ''' and the main timeline, PNG export via RenderTargetBitmap, rescheduling by dragging a task
+    ''' bar, and initial zoom-to-fit on first load.
     ''' </summary>
     Partial Public Class GanttChartView
         Inherits UserControl
