@@ -194,12 +194,13 @@ Namespace Global.QuestPDF.Infrastructure
 
             Dim slices As New List(Of Slice)()
             For Each line In Wrap(_text, font, width)
-                Dim lineWidth = Fonts.Measure(line, font)
+                Dim runs = Fonts.Runs(line, font)
+                Dim lineWidth = runs.Sum(Function(run) run.Font.MeasureText(run.Text))
                 Dim offset = If(centered, Math.Max(0, (width - lineWidth) / 2), 0)
                 slices.Add(New Slice(lineHeight, Sub(canvas, x, y)
                                                      Using paint As New SKPaint With {.Color = SKColors.Black, .IsAntialias = True}
                                                          Dim left = x + offset
-                                                         For Each run In Fonts.Runs(line, font)
+                                                         For Each run In runs
                                                              canvas.DrawText(run.Text, left, y + ascent, run.Font, paint)
                                                              left += run.Font.MeasureText(run.Text)
                                                          Next
