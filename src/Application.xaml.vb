@@ -16,9 +16,11 @@ Partial Public Class Application
 
     ''' <summary>
     ''' Both handlers are attached at startup so exceptions during the first window's creation are
-    ''' caught too.
+    ''' caught too. Before any window exists, bound text boxes stop being rewritten from their
+    ''' source while typing, so "12." stays as typed and a decimal amount can be entered.
     ''' </summary>
     Private Sub Application_Startup(ByVal sender As Object, ByVal e As StartupEventArgs) Handles Me.Startup
+        FrameworkCompatibilityPreferences.KeepTextBoxDisplaySynchronizedWithTextProperty = False
         AddHandler Me.DispatcherUnhandledException, AddressOf OnDispatcherUnhandledException
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf OnUnhandledException
     End Sub

@@ -439,6 +439,7 @@ Public Class GanttChartViewModel
                     .AssigneeName = assigneeName,
                     .StatusText = task.Status.ToString(),
                     .TaskId = task.Id,
+                    .Task = task,
                     .RowIndex = newRows.Count
                 })
             Next
@@ -478,6 +479,7 @@ Public Class GanttChartViewModel
                     .AssigneeName = String.Empty,
                     .StatusText = task.Status.ToString(),
                     .TaskId = task.Id,
+                    .Task = task,
                     .RowIndex = newRows.Count
                 })
             Next

@@ -20,6 +20,7 @@ Namespace ViewModels
         Public Property AssigneeName As String = String.Empty
         Public Property StatusText As String = String.Empty
         Public Property TaskId As Guid
+        Public Property Task As Models.TaskItem    ' The task drawn by this row; Nothing for phase rows
         Public Property IsCriticalPath As Boolean  ' True if this task is on the critical path
         Public Property RowIndex As Integer        ' Zero-based vertical row index within stacked layout
     End Class

@@ -121,7 +121,8 @@ Namespace Views
         End Sub
 
         ''' <summary>
-        ''' On release, the task takes the dates under the bar's new left and right edges.
+        ''' On release, the task moves by the whole number of days nearest to the drag and keeps
+        ''' its length. A drag under half a day puts the bar back and changes nothing.
         ''' </summary>
         Private Sub Bar_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
             Dim bar = DirectCast(sender, FrameworkElement)
@@ -129,12 +130,17 @@ Namespace Views
             bar.ReleaseMouseCapture()
             Dim row = TryCast(bar.DataContext, GanttRowItem)
             Dim vm = TryCast(DataContext, GanttChartViewModel)
-            Dim newLeft = Canvas.GetLeft(bar)
-            If row Is Nothing OrElse vm Is Nothing OrElse newLeft = _dragStartLeft Then Return
+            If row Is Nothing OrElse vm Is Nothing Then Return
+            Dim days = Math.Round((vm.XToDate(Canvas.GetLeft(bar)) - vm.XToDate(_dragStartLeft)).TotalDays,
+                                  MidpointRounding.AwayFromZero)
+            If days = 0 Then
+                bar.SetCurrentValue(Canvas.LeftProperty, _dragStartLeft)
+                Return
+            End If
             vm.RescheduleTaskCommand.Execute(New RescheduleArgs With {
                 .TaskId = row.TaskId,
-                .NewStartDate = vm.XToDate(newLeft).Date,
-                .NewEndDate = vm.XToDate(newLeft + row.BarWidth).Date
+                .NewStartDate = row.Task.StartDate.Value.AddDays(days),
+                .NewEndDate = row.Task.DueDate.Value.AddDays(days)
             })
         End Sub
 
