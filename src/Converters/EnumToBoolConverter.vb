@@ -45,9 +45,8 @@ Public Class EnumToBoolConverter
             ' Nullable enum targets are parsed into their underlying enum.
             Dim enumType As Type = If(Nullable.GetUnderlyingType(targetType), targetType)
             If enumType.IsEnum Then
-                ' This Enum.Parse overload is case-sensitive and throws unless the parameter names
-                ' a member exactly.
-                Return [Enum].Parse(enumType, parameter.ToString())
+                ' The parse ignores case, as Convert's comparison does.
+                Return [Enum].Parse(enumType, parameter.ToString(), True)
             End If
         End If
 

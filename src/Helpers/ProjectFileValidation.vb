@@ -37,9 +37,10 @@ Namespace Helpers
             If Not TypeOf value Is INotifyPropertyChanged Then Return
 
             For Each prop In value.GetType().GetProperties(BindingFlags.Instance Or BindingFlags.Public)
-                If Not prop.CanRead OrElse Not prop.CanWrite OrElse prop.GetIndexParameters().Length <> 0 Then Continue For
+                If Not prop.CanRead OrElse prop.GetIndexParameters().Length <> 0 Then Continue For
                 Dim item = prop.GetValue(value)
-                If item Is Nothing Then
+                ' A get-only property is still checked and normalized inside, but never replaced.
+                If item Is Nothing AndAlso prop.CanWrite Then
                     If prop.PropertyType Is GetType(String) Then
                         prop.SetValue(value, String.Empty)
                     ElseIf GetType(IEnumerable).IsAssignableFrom(prop.PropertyType) OrElse

@@ -298,6 +298,8 @@ Namespace ViewModels
         End Sub
 
         Private Sub OnAddTask(param As Object)
+            If Not _projectService.IsProjectLoaded Then Return
+
             Dim targetStatus = TaskStatus.Backlog
             ' Any parameter that is not a TaskStatus, including Nothing, leaves the new task in
             ' Backlog.

@@ -138,6 +138,8 @@ Public Class PeopleListViewModel
 
 #Region "Command Handlers"
     Private Sub OnAddPerson()
+        If Not _projectService.IsProjectLoaded Then Return
+
         Dim newPerson As New Person()
         If _dialogService.ShowPersonEditor(newPerson) Then
             _projectService.CurrentProject.People.Add(newPerson)

@@ -273,6 +273,8 @@ Namespace ViewModels
 #Region "Command Handlers"
 
         Private Sub OnAddTask()
+            If Not _projectService.IsProjectLoaded Then Return
+
             Dim newTask As New TaskItem() With {
                 .Title = "New Task",
                 .Status = TaskStatus.Backlog,

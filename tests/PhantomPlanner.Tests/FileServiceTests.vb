@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Phantom_Planner.Helpers
 Imports Phantom_Planner.Models
 Imports Phantom_Planner.Services
 Imports Xunit
@@ -83,5 +84,15 @@ Public Class FileServiceTests
             File.WriteAllText(path, json.Replace("""status"": ""backlog""", """status"": 42"))
             Assert.Throws(Of InvalidDataException)(Function() service.LoadFromFile(path))
         End Using
+    End Sub
+
+    Private Class NotifyingHolder
+        Inherits ObservableObject
+        Public ReadOnly Property Names As New List(Of String) From {"Ann", Nothing}
+    End Class
+
+    <Fact>
+    Public Sub AnEmptyEntryInAGetOnlyListIsRefused()
+        Assert.Throws(Of InvalidDataException)(Sub() ProjectFileValidation.Normalize(New NotifyingHolder()))
     End Sub
 End Class
