@@ -28,7 +28,7 @@ Namespace ViewModels
         Public Sub New(projectService As IProjectService, dialogService As IDialogService)
             _projectService = projectService
             _dialogService = dialogService
-            _Columns = New ObservableCollection(Of KanbanColumnViewModel)()
+            _columns = New ObservableCollection(Of KanbanColumnViewModel)()
             ' This also runs ApplyFilters, so a board created before a project loads starts with
             ' six empty columns.
             BuildColumns()
@@ -38,14 +38,14 @@ Namespace ViewModels
 
 #Region "Properties"
 
-        Private _Columns As ObservableCollection(Of KanbanColumnViewModel)
+        Private _columns As ObservableCollection(Of KanbanColumnViewModel)
         ''' <summary>Columns displayed on the board, one per status.</summary>
         Public Property Columns As ObservableCollection(Of KanbanColumnViewModel)
             Get
-                Return _Columns
+                Return _columns
             End Get
             Set(value As ObservableCollection(Of KanbanColumnViewModel))
-                SetProperty(_Columns, value)
+                SetProperty(_columns, value)
             End Set
         End Property
 
@@ -53,47 +53,47 @@ Namespace ViewModels
 
 #Region "Filter Properties"
 
-        Private _SearchText As String = String.Empty
+        Private _searchText As String = String.Empty
         ''' <summary>Free-text search filter applied to task title and description.</summary>
         Public Property SearchText As String
             Get
-                Return _SearchText
+                Return _searchText
             End Get
             Set(value As String)
-                If SetProperty(_SearchText, value) Then ApplyFilters()
+                If SetProperty(_searchText, value) Then ApplyFilters()
             End Set
         End Property
 
-        Private _FilterPhase As Guid? = Nothing
+        Private _filterPhase As Guid? = Nothing
         ''' <summary>When set, only tasks from this phase are shown.</summary>
         Public Property FilterPhase As Guid?
             Get
-                Return _FilterPhase
+                Return _filterPhase
             End Get
             Set(value As Guid?)
-                If SetProperty(_FilterPhase, value) Then ApplyFilters()
+                If SetProperty(_filterPhase, value) Then ApplyFilters()
             End Set
         End Property
 
-        Private _FilterDepartment As String = Nothing
+        Private _filterDepartment As String = Nothing
         ''' <summary>When set, only tasks in this department are shown.</summary>
         Public Property FilterDepartment As String
             Get
-                Return _FilterDepartment
+                Return _filterDepartment
             End Get
             Set(value As String)
-                If SetProperty(_FilterDepartment, value) Then ApplyFilters()
+                If SetProperty(_filterDepartment, value) Then ApplyFilters()
             End Set
         End Property
 
-        Private _FilterAssignee As Guid? = Nothing
+        Private _filterAssignee As Guid? = Nothing
         ''' <summary>When set, only tasks assigned to this person are shown.</summary>
         Public Property FilterAssignee As Guid?
             Get
-                Return _FilterAssignee
+                Return _filterAssignee
             End Get
             Set(value As Guid?)
-                If SetProperty(_FilterAssignee, value) Then ApplyFilters()
+                If SetProperty(_filterAssignee, value) Then ApplyFilters()
             End Set
         End Property
 
@@ -188,7 +188,7 @@ Namespace ViewModels
 
         ''' <summary>Builds column view models for each status, applying WIP limits from project settings.</summary>
         Private Sub BuildColumns()
-            _Columns.Clear()
+            _columns.Clear()
             Dim wipLimits As Dictionary(Of String, Integer) = Nothing
             ' Limits are read only here, from the constructor. RefreshBoard re-filters tasks but
             ' keeps these limits. With no project loaded, every column keeps WipLimit 0.
@@ -214,7 +214,7 @@ Namespace ViewModels
                     Dim key = status.ToString()
                     If wipLimits.ContainsKey(key) Then col.WipLimit = wipLimits(key)
                 End If
-                _Columns.Add(col)
+                _columns.Add(col)
             Next
 
             ApplyFilters()
@@ -224,7 +224,7 @@ Namespace ViewModels
         Private Sub ApplyFilters()
             If Not _projectService.IsProjectLoaded Then
                 ' Clear all columns when no project is loaded
-                For Each col In _Columns
+                For Each col In _columns
                     ' A new collection is assigned rather than calling Clear, so the Tasks setter
                     ' raises TaskCount, TotalEstimatedHours, WipLimitLabel and IsOverWipLimit.
                     col.Tasks = New ObservableCollection(Of TaskItem)()
@@ -270,11 +270,10 @@ Namespace ViewModels
             Dim filteredList = filtered.ToList()
 
             ' Distribute into columns
-            For Each col In _Columns
-                Dim status = col.Status ' Capture for lambda closure
+            For Each col In _columns
                 ' Each refresh hands the column a new collection, so anything holding the previous
                 ' Tasks instance keeps a stale list.
-                col.Tasks = New ObservableCollection(Of TaskItem)(filteredList.Where(Function(t) t.Status = status))
+                col.Tasks = New ObservableCollection(Of TaskItem)(filteredList.Where(Function(t) t.Status = col.Status))
             Next
         End Sub
 
@@ -333,13 +332,13 @@ Namespace ViewModels
         ''' times.
         ''' </summary>
         Private Sub OnClearFilters()
-            _SearchText = String.Empty
+            _searchText = String.Empty
             OnPropertyChanged(NameOf(SearchText))
-            _FilterPhase = Nothing
+            _filterPhase = Nothing
             OnPropertyChanged(NameOf(FilterPhase))
-            _FilterDepartment = Nothing
+            _filterDepartment = Nothing
             OnPropertyChanged(NameOf(FilterDepartment))
-            _FilterAssignee = Nothing
+            _filterAssignee = Nothing
             OnPropertyChanged(NameOf(FilterAssignee))
             ApplyFilters()
         End Sub
