@@ -65,13 +65,13 @@ Public Class UndoRedoService
             ' A Stack enumerates newest first. Take(50) keeps the newest 50, and Reverse makes
             ' pushing them back restore the order with the newest on top. With 51 entries, only
             ' the oldest is lost.
-            Dim temp As IUndoableCommand() =
+            Dim newest As IUndoableCommand() =
                 _undoStack.Take(MaxStackSize).Reverse().ToArray()
 
             _undoStack.Clear()
 
-            For Each cmd In temp
-                _undoStack.Push(cmd)
+            For Each kept In newest
+                _undoStack.Push(kept)
             Next
         End If
 

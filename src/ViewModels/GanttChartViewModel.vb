@@ -379,10 +379,9 @@ Public Class GanttChartViewModel
         Dim sortedPhases = project.Phases.OrderBy(Function(p) p.SortOrder).ToList()
 
         For Each phase In sortedPhases
-            Dim phase_ref = phase
             ' Tasks missing either date are left out of the chart entirely.
             Dim taskGroup = project.Tasks.
-                Where(Function(t) t.PhaseId = phase_ref.Id AndAlso t.StartDate.HasValue AndAlso t.DueDate.HasValue).
+                Where(Function(t) t.PhaseId = phase.Id AndAlso t.StartDate.HasValue AndAlso t.DueDate.HasValue).
                 OrderBy(Function(t) t.StartDate.Value).
                 ToList()
 
@@ -413,7 +412,6 @@ Public Class GanttChartViewModel
             })
 
             For Each task In taskGroup
-                Dim task_ref = task
                 Dim barX = _scaleHelper.DateToX(task.StartDate.Value)
                 Dim barWidth = _scaleHelper.DateToX(task.DueDate.Value) - barX
 
@@ -422,7 +420,7 @@ Public Class GanttChartViewModel
                 ' Only the first assignee is shown. An id with no matching person leaves the name
                 ' empty.
                 If task.AssigneeIds IsNot Nothing AndAlso task.AssigneeIds.Count > 0 Then
-                    Dim person = project.People.FirstOrDefault(Function(p) p.Id = task_ref.AssigneeIds(0))
+                    Dim person = project.People.FirstOrDefault(Function(p) p.Id = task.AssigneeIds(0))
                     If person IsNot Nothing Then
                         assigneeName = $"{person.FirstName} {person.LastName}"
                     End If
@@ -432,7 +430,7 @@ Public Class GanttChartViewModel
                     .Label = task.Title,
                     .BarX = barX,
                     .BarWidth = Math.Max(barWidth, 2.0),
-                    .BarColor = If(phase_ref.Color, "#CBA6F7"),
+                    .BarColor = If(phase.Color, "#CBA6F7"),
                     .IsPhaseRow = False,
                     .IsTaskMilestone = task.IsMilestone,
                     .ProgressPercent = task.SubTaskProgressPercent,
@@ -592,16 +590,16 @@ Public Class GanttChartViewModel
                 ' starting at X 150 give "M 200,112 L 210,112 L 210,176 L 150,176". The numbers
                 ' come from 3*32+16 and 5*32+16.
                 Dim sy = predecessorRow.RowIndex * rowH + rowH / 2
-                Dim dxX = dependentRow.BarX
+                Dim dx = dependentRow.BarX
                 Dim dy = dependentRow.RowIndex * rowH + rowH / 2
 
                 ' Polyline path: right -> down/up -> across
                 Dim rv As Double = sx + 10 ' Right vertical offset
                 ' Path data needs a decimal point whatever the user's number format.
-                Dim pd = FormattableString.Invariant($"M {sx},{sy} L {rv},{sy} L {rv},{dy} L {dxX},{dy}")
+                Dim pathData = FormattableString.Invariant($"M {sx},{sy} L {rv},{sy} L {rv},{dy} L {dx},{dy}")
 
                 arrows.Add(New GanttDependencyArrow With {
-                    .Data = pd
+                    .Data = pathData
                 })
             Next
         Next

@@ -534,8 +534,8 @@ Namespace ViewModels
                 ' from AssignedPeople, so a save drops them from the task. Assets and dependencies
                 ' below follow the same rule.
                 For Each personId In task.AssigneeIds
-                    Dim pos = p.People.FirstOrDefault(Function(x) x.Id = personId)
-                    If pos IsNot Nothing Then _assignedPeople.Add(pos)
+                    Dim person = p.People.FirstOrDefault(Function(x) x.Id = personId)
+                    If person IsNot Nothing Then _assignedPeople.Add(person)
                 Next
 
                 ' Populate linked assets from AssetIds

@@ -406,8 +406,6 @@ Namespace ViewModels
 
             TimelineContentWidth = timelineWidth
 
-            Dim headerHeight As Double = DateHeaderHeight
-
             ' Build phase bars
             Dim phaseBarsList As New ObservableCollection(Of PhaseBarItem)()
             Dim rowIndex As Integer = 0
@@ -426,7 +424,7 @@ Namespace ViewModels
                         .Name = phaseItem.Name,
                         .X = xPos,
                         .Width = barWidth,
-                        .Y = headerHeight + (rowIndex * PhaseRowHeight),
+                        .Y = DateHeaderHeight + (rowIndex * PhaseRowHeight),
                         .Color = phaseItem.Color
                     })
                     rowIndex += 1
@@ -435,7 +433,7 @@ Namespace ViewModels
             PhaseBars = phaseBarsList
 
             ' Milestone row positioned below lowest phase bar
-            Dim rowTop = headerHeight + (rowIndex * PhaseRowHeight) + 6
+            Dim rowTop = DateHeaderHeight + (rowIndex * PhaseRowHeight) + 6
             MilestoneRowTop = rowTop
 
             ' Build milestone markers (from Milestones list + task-linked milestones)

@@ -156,24 +156,20 @@ Namespace Views
 
             ' ShowDialog returns a nullable Boolean, so a cancel or Nothing both skip the export.
             If dialog.ShowDialog() = True Then
-                Dim timelineSv = TimelineScroller
-
                 ' Force a full layout pass so the content fills the entire scroll extent
-                Dim contentSize = New Size(timelineSv.ExtentWidth, timelineSv.ExtentHeight)
+                Dim contentSize = New Size(TimelineScroller.ExtentWidth, TimelineScroller.ExtentHeight)
                 ' Measuring and arranging at the extent size makes the viewer lay out the whole
                 ' content. Without it only the visible viewport would render.
-                timelineSv.Measure(contentSize)
-                timelineSv.Arrange(New Rect(contentSize))
+                TimelineScroller.Measure(contentSize)
+                TimelineScroller.Arrange(New Rect(contentSize))
 
                 ' Render the full extent to a bitmap
                 Dim dpi As Double = 96.0
-                Dim dpiX As Double = dpi
-                Dim dpiY As Double = dpi
                 ' At 96 DPI one unit is one pixel, and CInt rounds. For example, an extent of
                 ' 2400.4 × 610.6 gives a 2400 × 611 bitmap.
                 Dim renderBitmap As New RenderTargetBitmap(CInt(contentSize.Width), CInt(contentSize.Height),
-                                                           dpiX, dpiY, PixelFormats.Pbgra32)
-                renderBitmap.Render(timelineSv)
+                                                           dpi, dpi, PixelFormats.Pbgra32)
+                renderBitmap.Render(TimelineScroller)
 
                 ' Save to PNG
                 Dim encoder As New PngBitmapEncoder()
@@ -184,7 +180,7 @@ Namespace Views
                 End Using
 
                 ' Restore the original measure to avoid layout corruption
-                timelineSv.InvalidateMeasure()
+                TimelineScroller.InvalidateMeasure()
             End If
         End Sub
 

@@ -146,13 +146,12 @@ Namespace Global.QuestPDF.Infrastructure
         End Sub
 
         Friend Overrides Function Layout(width As Single, context As LayoutContext) As List(Of Slice)
-            Dim thickness = _thickness
             Return New List(Of Slice) From {
-                New Slice(thickness, Sub(canvas, x, y)
-                                         Using paint As New SKPaint With {.Color = SKColors.Gray, .StrokeWidth = thickness, .IsAntialias = True}
-                                             canvas.DrawLine(x, y + thickness / 2, x + width, y + thickness / 2, paint)
-                                         End Using
-                                     End Sub)
+                New Slice(_thickness, Sub(canvas, x, y)
+                                          Using paint As New SKPaint With {.Color = SKColors.Gray, .StrokeWidth = _thickness, .IsAntialias = True}
+                                              canvas.DrawLine(x, y + _thickness / 2, x + width, y + _thickness / 2, paint)
+                                          End Using
+                                      End Sub)
             }
         End Function
     End Class
@@ -328,11 +327,10 @@ Namespace Global.QuestPDF.Infrastructure
                 For column = 0 To Math.Min(widths.Length, cells.Count - start) - 1
                     laidOut.Add(cells(start + column).Layout(Math.Max(1, widths(column) - CellGap), context))
                 Next
-                Dim rowCells = laidOut
-                Yield New Slice(rowCells.Max(Function(c) Slice.TotalHeight(c)),
+                Yield New Slice(laidOut.Max(Function(c) Slice.TotalHeight(c)),
                                 Sub(canvas, x, y)
-                                    For column = 0 To rowCells.Count - 1
-                                        Slice.DrawAll(rowCells(column), canvas, x, y)
+                                    For column = 0 To laidOut.Count - 1
+                                        Slice.DrawAll(laidOut(column), canvas, x, y)
                                         x += widths(column)
                                     Next
                                 End Sub)
