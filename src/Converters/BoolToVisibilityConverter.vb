@@ -31,7 +31,7 @@ Public Class BoolToVisibilityConverter
 
         ' Only Visible converts back to True; Hidden, Collapsed and any non-Visibility value give
         ' False.
-        Return TypeOf value Is Visibility AndAlso CByte(value) = CByte(Visibility.Visible)
+        Return Visibility.Visible.Equals(value)
     End Function
 End Class
 End Namespace

@@ -30,7 +30,7 @@ Public Class InverseBoolToVisibilityConverter
             Implements IValueConverter.ConvertBack
 
         ' Only Collapsed converts back to True; Hidden gives False, so Hidden does not round-trip.
-        Return TypeOf value Is Visibility AndAlso CByte(value) = CByte(Visibility.Collapsed)
+        Return Visibility.Collapsed.Equals(value)
     End Function
 End Class
 End Namespace

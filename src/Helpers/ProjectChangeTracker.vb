@@ -49,9 +49,9 @@ Namespace Helpers
                 Return
             End If
 
-            Dim [object] = TryCast(value, INotifyPropertyChanged)
-            If [object] IsNot Nothing Then
-                If _properties.Add([object]) Then AddHandler [object].PropertyChanged, AddressOf PropertyChanged
+            Dim notifier = TryCast(value, INotifyPropertyChanged)
+            If notifier IsNot Nothing Then
+                If _properties.Add(notifier) Then AddHandler notifier.PropertyChanged, AddressOf PropertyChanged
                 For Each prop In value.GetType().GetProperties(BindingFlags.Instance Or BindingFlags.Public)
                     ' Only public read-write, non-indexed properties are followed, so read-only
                     ' computed properties are skipped.
@@ -91,8 +91,8 @@ Namespace Helpers
         ''' are cleared.
         ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            For Each [object] In _properties
-                RemoveHandler [object].PropertyChanged, AddressOf PropertyChanged
+            For Each notifier In _properties
+                RemoveHandler notifier.PropertyChanged, AddressOf PropertyChanged
             Next
             For Each collection In _collections
                 RemoveHandler collection.CollectionChanged, AddressOf CollectionChanged

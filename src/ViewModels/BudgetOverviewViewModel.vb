@@ -5,7 +5,7 @@ Imports Phantom_Planner.ViewModels.Base
 
 Namespace ViewModels
 
-    Partial Public Class BudgetOverviewViewModel
+    Public Class BudgetOverviewViewModel
         Inherits ViewModelBase
 
         Private ReadOnly _projectService As IProjectService

@@ -6,7 +6,7 @@ Imports Phantom_Planner.Services.Interfaces
 Imports Phantom_Planner.ViewModels.Base
 
 Namespace ViewModels
-Partial Public Class PersonDetailViewModel
+Public Class PersonDetailViewModel
     Inherits ViewModelBase
 
     ' === Fields ===

@@ -431,9 +431,8 @@ Namespace ViewModels
             ProjectDescription = currentProject.Description
             ProjectStartDate = currentProject.StartDate
             ProjectEndDate = currentProject.EndDate
-            Dim template As ProjectTemplate = currentProject.Template
             ' The template is only shown here. OnSave does not write it back.
-            TemplateName = template.ToString()
+            TemplateName = currentProject.Template.ToString()
             ' Phases, Departments and Tags are only read from the project here. OnSave never
             ' assigns them back.
             Phases = currentProject.Phases

@@ -529,24 +529,24 @@ Namespace ViewModels
 
             ' Populate assigned people from AssigneeIds
             If _projectService.IsProjectLoaded Then
-                Dim p = _projectService.CurrentProject
+                Dim project = _projectService.CurrentProject
                 ' Ids with no matching person in the project are skipped. They are then missing
                 ' from AssignedPeople, so a save drops them from the task. Assets and dependencies
                 ' below follow the same rule.
                 For Each personId In task.AssigneeIds
-                    Dim person = p.People.FirstOrDefault(Function(x) x.Id = personId)
+                    Dim person = project.People.FirstOrDefault(Function(x) x.Id = personId)
                     If person IsNot Nothing Then _assignedPeople.Add(person)
                 Next
 
                 ' Populate linked assets from AssetIds
                 For Each assetId In task.AssetIds
-                    Dim asset = p.Assets.FirstOrDefault(Function(a) a.Id = assetId)
+                    Dim asset = project.Assets.FirstOrDefault(Function(a) a.Id = assetId)
                     If asset IsNot Nothing Then _linkedAssets.Add(asset)
                 Next
 
                 ' Populate dependencies
                 For Each depId In task.DependencyIds
-                    Dim dep = p.Tasks.FirstOrDefault(Function(t) t.Id = depId)
+                    Dim dep = project.Tasks.FirstOrDefault(Function(t) t.Id = depId)
                     If dep IsNot Nothing Then _dependencies.Add(dep)
                 Next
             End If

@@ -311,9 +311,7 @@ Namespace ViewModels
             ' and the calling command then does nothing.
             Dim item = TryCast(param, MilestoneDisplayItem)
             If item IsNot Nothing Then Return item.Milestone
-            Dim ms = TryCast(param, Milestone)
-            If ms IsNot Nothing Then Return ms
-            Return Nothing
+            Return TryCast(param, Milestone)
         End Function
 
         Private Sub OnAddMilestone()
