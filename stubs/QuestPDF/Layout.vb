@@ -15,11 +15,9 @@ Namespace Global.QuestPDF.Infrastructure
         Friend Shared ReadOnly [Default] As New TextStyle()
 
         Friend Property Size As Single = 12
-        Friend Property IsBold As Boolean
-        Friend Property IsItalic As Boolean
 
         Public Function FontSize(value As Single) As TextStyle
-            Return New TextStyle With {.Size = value, .IsBold = IsBold, .IsItalic = IsItalic}
+            Return New TextStyle With {.Size = value}
         End Function
     End Class
 
@@ -185,8 +183,7 @@ Namespace Global.QuestPDF.Infrastructure
         End Function
 
         Friend Overrides Function Layout(width As Single, context As LayoutContext) As List(Of Slice)
-            Dim style = context.Style
-            Dim font As New SKFont(Fonts.Typeface(_bold OrElse style.IsBold, _italic OrElse style.IsItalic), If(_size, style.Size))
+            Dim font As New SKFont(Fonts.Typeface(_bold, _italic), If(_size, context.Style.Size))
             Dim lineHeight = font.Spacing
             Dim ascent = -font.Metrics.Ascent
             Dim centered = context.Centered
